@@ -83,12 +83,13 @@ Public Class Form1Tests
         Wait(Function() False, 2.5)
         Assert.That(Shown, Does.StartWith("https://portal.example/client/index.php"))
         form.Dispose()
-        File.WriteAllText(Path.Combine(portal, "client/version.txt"), "2.0.0")
+        Dim versionFile = Path.Combine(portal, "client/version.txt")
+        File.WriteAllText(versionFile, "2.0.0")
         Try
             Start()
             Wait(Function() Shown.StartsWith("https://portal.example/client/update/index.php"), 5)
         Finally
-            File.WriteAllText(Path.Combine(portal, "client/version.txt"), "1.0.1")
+            File.WriteAllText(versionFile, "1.0.1")
         End Try
         Assert.That(Shown, Does.StartWith("https://portal.example/client/update/index.php"))
     End Sub

@@ -59,6 +59,7 @@ Public Class Form1
         windowPath.AddArc(0, Height - 20, 20, 20, 90, 90)
         windowPath.CloseAllFigures()
         Region = New Region(windowPath)
+        windowPath.Dispose()
 
         ' Panel to hold the WebView2
         Dim webViewHost As New Panel()

@@ -4,7 +4,6 @@
 # Usage, as root: stubs/portal/serve.sh [version]
 cd "$(dirname "$0")"
 echo "${1:-1.0.1}" > client/version.txt
-rm -f update.zip
 (cd ../../src/bin/Debug/net48 && zip -qr - .) > update.zip
 crt=/usr/local/share/ca-certificates/portal.example.crt
 key=/etc/ssl/private/portal.example.key

@@ -250,7 +250,6 @@ Public Class Form1
             Dim tempZipPath As String = Path.Combine(Path.GetTempPath(), "marshmallow_update.zip")
             Dim appDirectory As String = Application.StartupPath
             Dim exePath As String = Application.ExecutablePath
-            Dim exeName As String = Path.GetFileName(exePath)
 
             ' Download the update
             Using client As New HttpClient()

@@ -18,8 +18,9 @@ int SendMessage(Window hWnd, int Msg, int wParam, int lParam)
     unsigned int count, mask;
     int startX, startY, x, y, windowX, windowY;
     /* The form's top-level window is the root window's child */
-    while (XQueryTree(display, top, &root, &parent, &children, &count) && parent != root) {
+    while (XQueryTree(display, top, &root, &parent, &children, &count)) {
         if (children) XFree(children);
+        if (parent == root) break;
         top = parent;
     }
     XWindowAttributes attributes;
